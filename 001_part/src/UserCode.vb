@@ -6,7 +6,7 @@ Imports Newtonsoft.Json.Linq
 Imports Newtonsoft.Json
 Imports Foxtable
 
-Public Module UserCode
+Partial Public Module UserCode
     '用本方法可以将一个DataTable转换成指定JSON格式的字符串，以供传到前端使用
     '第一个参数是要转换的DataTable，第二个参数是字段，第三个参数是字段的别名
     Public Function GetJson(Args As Object()) As Object

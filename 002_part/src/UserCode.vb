@@ -3,7 +3,7 @@ Option Compare Text
 Imports Foxtable
 Imports Newtonsoft.Json.Linq
 
-Public Module UserCode
+Partial Public Module UserCode
 
     Sub BeforeConnectOuterDataSource(ByVal e As BeforeConnectOuterDataSourceEventArgs)
         e.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & e.ProjectPath & "订单.mdb;Persist Security Info=False"
@@ -217,14 +217,14 @@ Public Module UserCode
                 For Each key As String In e.Values.Keys
                     If key <> "tablename" And key <> "id" Then
                         If e.Values(key) = "" Then
-                            sets = key & " = null"
+                            sets &= key & " = null,"
                         Else
-                            sets = key & "='" & e.Values(key).Replace("'", "''") & "'"
+                            sets &= key & "='" & e.Values(key).Replace("'", "''") & "',"
                         End If
                     End If
                 Next
                 If sets <> "" Then
-                    cmd.CommandText = "update " & e.Values("tablename") & " set " & sets & " where [_identify]=" & e.Values("id")
+                    cmd.CommandText = "update " & e.Values("tablename") & " set " & sets.TrimEnd(",") & " where [_identify]=" & e.Values("id")
                     cmd.ExecuteNonQuery()
                 End If
 
