@@ -29,15 +29,20 @@ Public Class SQLGroupTableBuilder
 
     Public Function Build(Optional loadData As Boolean = True) As DataTable
         Dim groupBy = String.Join(",", Groups.Select(Function(g) g(0)))
-        Dim columns = Groups.Select(Function(g) g(0)).Concat(Totals.Select(Function(t) "total(" & t(0) & ")"))
-        Dim dt = New SQLCommand With {.ConnectionName = ConnectionName, .CommandText = "select " &
-            String.Join(",", columns.Zip(Groups.Concat(Totals), Function(c, d) c & " as [" & d(2) & "]")) & " from " & From & " group by " & groupBy & " order by " & groupBy}.ExecuteReader()
-        dt.DataCols.ForEach(Sub(c) c.Caption = Groups.Concat(Totals).First(Function(d) d(2) = c.Name)(1))
+        Dim defs = Groups.Concat(Totals).ToList()
+        Dim columns = defs.Select(Function(d, i) If(i < Groups.Count, d(0), "total(" & d(0) & ")") & " as [" & d(2) & "]")
+        Dim dt = New SQLCommand With {.ConnectionName = ConnectionName,
+            .CommandText = "select " & String.Join(",", columns) & " from " & From & " group by " & groupBy & " order by " & groupBy}.ExecuteReader()
+        For i = 0 To defs.Count - 1
+            dt.DataCols(i).Caption = defs(i)(1)
+        Next
         Dim grands = Totals.Select(Function(t) dt.DataRows.Sum(Function(r) CDbl(r(t(2))))).ToList()
         If VerticalTotal Then AddTotalRow(dt, Totals.Select(Function(t) t(2)).ToList())
-        For i = 0 To Totals.Count - 1
-            If GrandProportion Then AddShare(dt, Totals(i)(2), "_比例", Function(r) grands(i))
-        Next
+        If GrandProportion Then
+            For i = 0 To Totals.Count - 1
+                AddShare(dt, Totals(i)(2), "_比例", Function(r) grands(i))
+            Next
+        End If
         Return dt
     End Function
 End Class
