@@ -57,14 +57,14 @@ Public Class TableTests
     <Fact>
     Sub UploadSavesEachFileIntoWebImages()
         Dim form As New MultipartFormDataContent
-        Dim files = {("pics", "a.png", New Byte() {0, 255, 1}), ("pics", "b.png", New Byte() {2}), ("docs", "c.txt", New Byte() {3, 4})}
+        Dim files = {("pics", "a.png", New Byte() {0, 255, 1}), ("pics", "photos/b.png", New Byte() {2}), ("docs", "c.txt", New Byte() {3, 4})}
         For Each f In files
             form.Add(New ByteArrayContent(f.Item3), f.Item1, f.Item2)
         Next
         Dim reply = Upload("upload", form)
         For Each f In files
             Assert.Contains(f.Item2 & "<br>", reply)
-            Assert.Equal(f.Item3, File.ReadAllBytes(Path.Combine(Folder, "web", "images", f.Item2)))
+            Assert.Equal(f.Item3, File.ReadAllBytes(Path.Combine(Folder, "web", "images", Path.GetFileName(f.Item2))))
         Next
     End Sub
 

@@ -19,7 +19,7 @@ Partial Public Module UserCode
 
 
             Case "dataList"
-                cmd.CommandText = "select * from " & e.Values("tablename")
+                cmd.CommandText = "select * from " & SqlName(e.Values("tablename"))
                 Dim dt3 As DataTable = cmd.ExecuteReader(False)
                 Dim ja As JArray = Functions.Execute("tableJson", dt3, e.Values("cols"), e.Values("cols"))
                 e.WriteString(HttpFunctions.CompressJson(ja))
@@ -100,7 +100,9 @@ Partial Public Module UserCode
                 Dim show As Integer
                 For i As Integer = 0 To listdata.Count - 1
                     show = IIf(listdata(i)("show") = "True", -1, 0)
-                    cmd.CommandText = "update 菜单 set 显示=" & show & " where [_identify]=" & listdata(i)("id").ToString
+                    cmd.CommandText = "update 菜单 set 显示=" & show & " where [_identify]=?"
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.Add("@id", listdata(i)("id").ToString)
                     cmd.ExecuteNonQuery()
                 Next
             Case "updatePsd"
@@ -112,7 +114,7 @@ Partial Public Module UserCode
             Case "getTableTitles"
                 Dim cols As String = e.Values("cols")
                 Dim tablename As String = e.Values("tablename")
-                cmd.CommandText = "select " & cols & " from " & tablename & " where [_identify] is null"
+                cmd.CommandText = "select " & SqlNames(cols) & " from " & SqlName(tablename) & " where [_identify] is null"
                 Dim dt As DataTable = cmd.ExecuteReader(False)
 
                 Dim jjj As Integer = 0
@@ -149,7 +151,7 @@ Partial Public Module UserCode
                 If cols.IndexOf("_identify") = -1 Then
                     cols = "[_identify]," & cols
                 End If
-                cmd.CommandText = "select " & cols & " from " & tablename & " where [_identify] Is null"
+                cmd.CommandText = "select " & SqlNames(cols) & " from " & SqlName(tablename) & " where [_identify] Is null"
                 Dim dt As DataTable = cmd.ExecuteReader(False)
                 '装载过滤条件 
                 Dim tj As String = ""
@@ -166,7 +168,7 @@ Partial Public Module UserCode
                     sort = e.Values("order").Split(",")
                     For i As Integer = 0 To sorts.Length - 1
 
-                        paixu &= sorts(i) & " " & sort(i) & ","
+                        paixu &= SqlName(sorts(i)) & " " & IIf(sort(i) = "desc", "desc", "asc") & ","
                     Next
                     paixu = paixu.TrimEnd(",")
                 End If
@@ -203,10 +205,10 @@ Partial Public Module UserCode
                     End If
                 Next
 
-                cmd.CommandText = "insert into " & tablename & "(" & cols.TrimStart(",") & ") values(" & value.TrimStart(",") & ")"
+                cmd.CommandText = "insert into " & SqlName(tablename) & "(" & SqlNames(cols.TrimStart(",")) & ") values(" & value.TrimStart(",") & ")"
                 cmd.ExecuteNonQuery()
-                cmd.CommandText = "select max([_identify]) from " & tablename
-                cmd.CommandText = "select * from " & tablename & " where [_identify] = " & cmd.ExecuteScalar
+                cmd.CommandText = "select max([_identify]) from " & SqlName(tablename)
+                cmd.CommandText = "select * from " & SqlName(tablename) & " where [_identify] = " & cmd.ExecuteScalar
                 Dim dt As DataTable = cmd.ExecuteReader(False)
                 Dim ja As JArray = Functions.Execute("tableJson", dt, "id" & cols, "_identify" & cols)
                 jo = ja(0)
@@ -217,19 +219,24 @@ Partial Public Module UserCode
                 For Each key As String In e.Values.Keys
                     If key <> "tablename" And key <> "id" Then
                         If e.Values(key) = "" Then
-                            sets &= key & " = null,"
+                            sets &= SqlName(key) & " = null,"
                         Else
-                            sets &= key & "='" & e.Values(key).Replace("'", "''") & "',"
+                            sets &= SqlName(key) & "='" & e.Values(key).Replace("'", "''") & "',"
                         End If
                     End If
                 Next
                 If sets <> "" Then
-                    cmd.CommandText = "update " & e.Values("tablename") & " set " & sets.TrimEnd(",") & " where [_identify]=" & e.Values("id")
+                    cmd.CommandText = "update " & SqlName(e.Values("tablename")) & " set " & sets.TrimEnd(",") & " where [_identify]=?"
+                    cmd.Parameters.Add("@id", e.Values("id"))
                     cmd.ExecuteNonQuery()
                 End If
 
             Case "deleteRow"
-                cmd.CommandText = "delete from " & e.Values("tablename") & " where [_identify] in (" & e.Values("ids") & ")"
+                Dim ids() As String = e.Values("ids").Split(",")
+                cmd.CommandText = "delete from " & SqlName(e.Values("tablename")) & " where [_identify] in (" & String.Join(",", ids.Select(Function(id) "?")) & ")"
+                For i As Integer = 0 To ids.Length - 1
+                    cmd.Parameters.Add("@id" & i, ids(i))
+                Next
                 Dim ii As Integer = cmd.ExecuteNonQuery()
                 e.WriteString("共" & ii & "条数据被删除! ")
 
@@ -241,7 +248,7 @@ Partial Public Module UserCode
                     For Each Filename As String In e.Files(key)
                         returnStr.AppendLine(Filename & "<br>")
                         '处理文件,将文件从临时目录拷到网站根目录下的images目录
-                        e.SaveFile(key, Filename, HttpServer.WebPath & "/images/" & Filename)
+                        e.SaveFile(key, Filename, HttpServer.WebPath & "/images/" & Path.GetFileName(Filename))
                     Next
                     returnStr.AppendLine("<br>")
                 Next
@@ -255,10 +262,10 @@ Partial Public Module UserCode
                 For Each col As String In e.Values.Keys
                     If e.Values.ContainsKey("id") Then '如果是修改工单就执行if,
                         If col <> "id" And col <> "日期" Then
-                            set_ment &= col & "='" & e.Values(col).Replace("'", "''") & "',"
+                            set_ment &= SqlName(col) & "='" & e.Values(col).Replace("'", "''") & "',"
                         End If
                     Else
-                        cols_ment &= col & ","
+                        cols_ment &= SqlName(col) & ","
                         set_ment &= "'" & e.Values(col).Replace("'", "''") & "',"
                     End If
                 Next
@@ -370,4 +377,16 @@ Partial Public Module UserCode
         End Select
 
     End Sub
+
+    ' A table or column name from a request, in brackets; a name holding a bracket is refused.
+    Function SqlName(ByVal name As String) As String
+        name = name.Trim().TrimStart("[").TrimEnd("]")
+        If name.Contains("]") Then Throw New ArgumentException("无效的名称: " & name)
+        Return "[" & name & "]"
+    End Function
+
+    ' Names from a request, by commas, each in brackets.
+    Function SqlNames(ByVal names As String) As String
+        Return String.Join(",", names.Split(",").Select(AddressOf SqlName))
+    End Function
 End Module

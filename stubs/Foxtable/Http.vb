@@ -36,7 +36,8 @@ Public Class RequestEventArgs
     ' The names of the posted files, by field.
     Public ReadOnly Property Files As New Dictionary(Of String, List(Of String))
     Friend ReadOnly Reply As New StringBuilder
-    Private ReadOnly Folder As String
+    ' The posted files' contents, by field and name.
+    Private ReadOnly Contents As New Dictionary(Of (String, String), Byte())
 
     Friend Sub New(request As HttpListenerRequest)
         Me.Request = request
@@ -47,7 +48,6 @@ Public Class RequestEventArgs
         If request.ContentType?.StartsWith("application/x-www-form-urlencoded") Then
             AddValues(HttpUtility.ParseQueryString(New StreamReader(request.InputStream).ReadToEnd()))
         ElseIf request.ContentType?.StartsWith("multipart/form-data") Then
-            Folder = Directory.CreateTempSubdirectory().FullName
             Dim content As New StreamContent(request.InputStream)
             content.Headers.TryAddWithoutValidation("Content-Type", request.ContentType)
             For Each part In content.ReadAsMultipartAsync().Result.Contents
@@ -56,8 +56,7 @@ Public Class RequestEventArgs
                 If fileName Is Nothing Then
                     Values(key) = part.ReadAsStringAsync().Result
                 Else
-                    Directory.CreateDirectory(IO.Path.Combine(Folder, key))
-                    File.WriteAllBytes(IO.Path.Combine(Folder, key, fileName), part.ReadAsByteArrayAsync().Result)
+                    Contents((key, fileName)) = part.ReadAsByteArrayAsync().Result
                     If Not Files.ContainsKey(key) Then Files(key) = New List(Of String)
                     Files(key).Add(fileName)
                 End If
@@ -67,7 +66,7 @@ Public Class RequestEventArgs
 
     Public Sub SaveFile(key As String, fileName As String, path As String)
         Directory.CreateDirectory(IO.Path.GetDirectoryName(path))
-        File.Copy(IO.Path.Combine(Folder, key, fileName), path, True)
+        File.WriteAllBytes(path, Contents((key, fileName)))
     End Sub
 
     Private Sub AddValues(form As Specialized.NameValueCollection)
