@@ -197,7 +197,7 @@ Partial Public Module UserCode
                 Dim cols As String
                 Dim value As String
                 Dim tablename As String
-                tablename = e.Values("tablename")
+                tablename = SqlName(e.Values("tablename"))
                 For Each key As String In e.Values.Keys
                     If key <> "tablename" Then
                         cols &= "," & key
@@ -205,10 +205,10 @@ Partial Public Module UserCode
                     End If
                 Next
 
-                cmd.CommandText = "insert into " & SqlName(tablename) & "(" & SqlNames(cols.TrimStart(",")) & ") values(" & value.TrimStart(",") & ")"
+                cmd.CommandText = "insert into " & tablename & "(" & SqlNames(cols.TrimStart(",")) & ") values(" & value.TrimStart(",") & ")"
                 cmd.ExecuteNonQuery()
-                cmd.CommandText = "select max([_identify]) from " & SqlName(tablename)
-                cmd.CommandText = "select * from " & SqlName(tablename) & " where [_identify] = " & cmd.ExecuteScalar
+                cmd.CommandText = "select max([_identify]) from " & tablename
+                cmd.CommandText = "select * from " & tablename & " where [_identify] = " & cmd.ExecuteScalar
                 Dim dt As DataTable = cmd.ExecuteReader(False)
                 Dim ja As JArray = Functions.Execute("tableJson", dt, "id" & cols, "_identify" & cols)
                 jo = ja(0)
@@ -378,7 +378,7 @@ Partial Public Module UserCode
 
     End Sub
 
-    ' A table or column name from a request, in brackets; a name holding a bracket is refused.
+    ' A table or column name from a request, in brackets; a name that still holds ] is refused.
     Function SqlName(ByVal name As String) As String
         name = name.Trim().TrimStart("[").TrimEnd("]")
         If name.Contains("]") Then Throw New ArgumentException("无效的名称: " & name)
