@@ -13,10 +13,10 @@ Partial Public Module UserCode
 
         Dim dt As Foxtable.DataTable = Args(0)
         Dim Field(), Caption() As String
-        Field = Args(1).split(",")
+        Field = Args(1).Split(",")
         ' Field gives the output keys and Caption the source columns, so Caption needs at least as
         ' many entries as Field.
-        Caption = Args(2).split(",")
+        Caption = Args(2).Split(",")
 
         Dim ja As New JArray
 

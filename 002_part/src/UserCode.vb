@@ -15,7 +15,7 @@ Partial Public Module UserCode
         Dim jsona As New JArray
         Dim jo As New JObject
 
-        Select Case e.path
+        Select Case e.Path
 
 
             Case "dataList"
@@ -348,7 +348,7 @@ Partial Public Module UserCode
                 e.WriteString(HttpFunctions.CompressJson(jo))
 
             Case "getCrossTable"
-                Dim tjb As New SQlCrossTableBuilder("tjb", "订单")
+                Dim tjb As New SQLCrossTableBuilder("tjb", "订单")
                 tjb.ConnectionName = "dd"
                 tjb.HGroups.AddDef(e.Values("hgroup"))
                 tjb.VGroups.AddDef(e.Values("vgroup"), "{0}_数量") ' 纵向分组
